@@ -569,7 +569,7 @@ Friend Class MPI  'IXXAT CAN Devices
         ' Copying starts at byte itmp + 3, so the two payload bytes after the length are not
         ' stored. With Mode False and length 20 the array holds 18 bytes, 3 of them from the first
         ' frame.
-        Dim data2(mMessage.Data(itmp) - (itmp + 1)) As Byte
+        Dim data2(mMessage.Data(itmp) - 3) As Byte
         itmpb = 0
         itmpn = data2.Length
         itmp = itmp + 3
