@@ -155,11 +155,13 @@ Class ControlUnit
                         Request = Nothing
                         Answer(Complete)
                     End If
-                Case 3          ' flow control: the rest of a long answer, STmin ms apart
+                Case 3          ' flow control: the rest of a long answer
                     If Rest Is Nothing OrElse Data.Length < 2 Then Return
                     Dim Number As Integer = 1
                     Do While Rest.Count > 0
-                        Thread.Sleep(If(Data(1) <= 127, Data(1), 1))
+                        ' At least STmin apart, and at least 30 ms: MPI keeps only the newest
+                        ' frame until it polls again, about every 10 ms.
+                        Thread.Sleep(Math.Max(If(Data(1) <= 127, Data(1), 1), 30))
                         Dim Part As New List(Of Byte) From {CByte(&H20 Or (Number And &HF))}
                         Do While Rest.Count > 0 AndAlso Part.Count < 8 - Offset
                             Part.Add(Rest.Dequeue)
