@@ -54,8 +54,9 @@ Module Startup
         If args(0).ToUpper = "MPI" Then Device = New Devices.MPI Else Device = New Devices.WIFI
         Device.Socket = args(1)
         Device.Tester = Convert.ToUInt32(args(2), 16)
-        Device.Receiver = Convert.ToUInt32(args(3), 16)
-        Device.Filter = Convert.ToUInt32(args(3), 16)
+        Dim Receiver As UInt32 = Convert.ToUInt32(args(3), 16)
+        Device.Receiver = Receiver
+        Device.Filter = Receiver
         Device.Mask = &H7FF
         Device.BitRate = If(args.Length > 4, args(4), "250")
         Device.Mode = args.Length > 5 AndAlso CBool(args(5))
