@@ -150,6 +150,8 @@ Public Class Protect
 
         Dim ValLeft As UInteger, ValRight As UInteger
         Dim Temp As UInteger, Rotated As UInteger
+        '*** One 8-byte block: a shorter text is padded with zeros
+        ReDim Preserve MyKey(7)
         ValLeft = CUInt(MyKey(0)) << &H18 Or CUInt(MyKey(1)) << 16 Or CUInt(MyKey(2)) << 8 Or MyKey(3)
         ValRight = CUInt(MyKey(4)) << &H18 Or CUInt(MyKey(5)) << 16 Or CUInt(MyKey(6)) << 8 Or MyKey(7)
         Temp = (ValLeft >> 4 Xor ValRight) And &HF0F0F0FL : ValRight = ValRight Xor Temp : ValLeft = ValLeft Xor (Temp << 4)
@@ -281,7 +283,8 @@ Public Class Protect
         Dim Bit As Byte
         Dim kar As Char()
         kar = Password.ToCharArray
-        Dim Temp(Password.Length - 1) As Byte
+        '*** A key shorter than 8 characters is padded with zeros
+        Dim Temp(Math.Max(Password.Length, 8) - 1) As Byte
         For i As Byte = 0 To Password.Length - 1
             Temp(i) = Asc(kar(i))
             Temp(i) = Temp(i) << 1
