@@ -86,7 +86,8 @@ Namespace Ixxat.Vci3.Bal
         Friend Reader As CanReader
 
         Friend Sub New()
-            Client.BeginReceive(AddressOf Received, Nothing)
+            Dim Receiver As New Thread(AddressOf Receive) With {.IsBackground = True}
+            Receiver.Start()
         End Sub
 
         Public Function OpenSocket(ByVal portNumber As Byte, ByVal socketType As Type) As Object Implements IBalObject.OpenSocket
@@ -109,24 +110,27 @@ Namespace Ixxat.Vci3.Bal
             Return True
         End Function
 
-        Private Sub Received(ByVal result As IAsyncResult)
-            Dim Datagram() As Byte
-            Try
-                Datagram = Client.EndReceive(result, Nothing)
-                Client.BeginReceive(AddressOf Received, Nothing)
-            Catch ex As Exception
-                Return       ' the line was closed
-            End Try
-            If Not Started OrElse Reader Is Nothing OrElse Datagram.Length < 4 OrElse Datagram.Length > 12 Then Return
-            Dim Message As New CanMessage With {.FrameType = CanMsgFrameType.Data, .DataLength = Datagram.Length - 4, .TimeStamp = Clock.ElapsedMilliseconds}
-            For i As Integer = 0 To 3
-                Message.Identifier = Message.Identifier << 8 Or Datagram(i)
-            Next
-            If (Message.Identifier And Mask) <> (Code And Mask) Then Return
-            For i As Integer = 0 To Message.DataLength - 1
-                Message(i) = Datagram(4 + i)
-            Next
-            Reader.Put(Message)
+        ''' <summary>Takes the datagrams one after the other, so frames reach the FIFO in the order they came.</summary>
+        Private Sub Receive()
+            Do
+                Dim Datagram() As Byte
+                Dim Sender As IPEndPoint = Nothing
+                Try
+                    Datagram = Client.Receive(Sender)
+                Catch ex As Exception
+                    Return       ' the line was closed
+                End Try
+                If Not Started OrElse Reader Is Nothing OrElse Datagram.Length < 4 OrElse Datagram.Length > 12 Then Continue Do
+                Dim Message As New CanMessage With {.FrameType = CanMsgFrameType.Data, .DataLength = Datagram.Length - 4, .TimeStamp = Clock.ElapsedMilliseconds}
+                For i As Integer = 0 To 3
+                    Message.Identifier = Message.Identifier << 8 Or Datagram(i)
+                Next
+                If (Message.Identifier And Mask) <> (Code And Mask) Then Continue Do
+                For i As Integer = 0 To Message.DataLength - 1
+                    Message(i) = Datagram(4 + i)
+                Next
+                Reader.Put(Message)
+            Loop
         End Sub
 
         Friend Sub Close()
