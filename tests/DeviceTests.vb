@@ -37,6 +37,8 @@ Public Class DeviceTests
     Implements IClassFixture(Of Vehicle)
 
     Private Shared ReadOnly Vin() As Byte = Text.Encoding.ASCII.GetBytes("TORX TEST VIN 017")
+    ' Long enough that the request needs more than 15 consecutive frames in both modes.
+    Private Shared ReadOnly Calibration() As Byte = Enumerable.Range(0, 120).Select(Function(i) CByte(i)).ToArray
 
     ''' <summary>Opens the driver as the start does, runs the job on it and closes it.</summary>
     Friend Shared Sub Run(ByVal job As Action(Of Devices.BRP), ParamArray args() As String)
@@ -48,8 +50,13 @@ Public Class DeviceTests
         End Try
     End Sub
 
-    Private Shared Sub Run(ByVal kind As String, ByVal job As Action(Of Devices.BRP))
+    Friend Shared Sub Run(ByVal kind As String, ByVal job As Action(Of Devices.BRP))
         Run(job, kind, If(kind = "MPI", "0", "127.0.0.1"), "7E0", "7E8")
+    End Sub
+
+    ''' <summary>Runs the job on another thread and fails when it has not ended within the seconds given.</summary>
+    Friend Shared Sub Within(ByVal seconds As Integer, ByVal job As Action)
+        Assert.True(Task.Run(job).Wait(seconds * 1000), "The job did not end in time.")
     End Sub
 
     <Theory, InlineData("WIFI", "OBD000001"), InlineData("MPI", "HW000001")>
@@ -63,6 +70,9 @@ Public Class DeviceTests
     <Theory, InlineData("WIFI"), InlineData("MPI")>
     Sub WritesAndReadsASingleFrame(ByVal kind As String)
         Run(kind, Sub(device)
+                      device.Close()
+                      device.Open()
+                      Threading.Thread.Sleep(100)       ' the requests come a little after Open
                       Assert.Equal(New Byte() {&H6E, 1, 0}, device.WriteCAN(1, New Byte() {&H2E, 1, 0, &HAA, &HBB}))
                       Assert.Equal(New Byte() {&H62, 1, 0, &HAA, &HBB}, device.WriteCAN(1, New Byte() {&H22, 1, 0}))
                       Assert.Equal(Devices.BRP.CanError.OK, device.ErrorCAN)
@@ -72,13 +82,15 @@ Public Class DeviceTests
     ''' <summary>A long read gives the identifier's low byte and the value.</summary>
     <Theory, InlineData("WIFI"), InlineData("MPI")>
     Sub WritesAndReadsSeveralFrames(ByVal kind As String)
-        Run(kind, Sub(device) WriteAndReadVin(device))
+        Run(kind, Sub(device) WriteAndReadRecords(device))
     End Sub
 
-    Friend Shared Sub WriteAndReadVin(ByVal device As Devices.BRP)
-        device.WriteCAN(1, New Byte() {&H2E, &HF1, &H90}.Concat(Vin).ToArray)
-        Assert.Equal(Devices.BRP.CanError.OK, device.ErrorCAN)
-        Assert.Equal(New Byte() {&H90}.Concat(Vin), device.WriteCAN(1, New Byte() {&H22, &HF1, &H90}))
+    Friend Shared Sub WriteAndReadRecords(ByVal device As Devices.BRP)
+        For Each Record As Byte() In {New Byte() {&HF1, &H90}.Concat(Vin).ToArray, New Byte() {&HF1, &HA0}.Concat(Calibration).ToArray}
+            device.WriteCAN(1, New Byte() {&H2E}.Concat(Record).ToArray)
+            Assert.Equal(Devices.BRP.CanError.OK, device.ErrorCAN)
+            Assert.Equal(Record.Skip(1), device.WriteCAN(1, New Byte() {&H22}.Concat(Record.Take(2)).ToArray))
+        Next
     End Sub
 
     <Theory, InlineData("WIFI"), InlineData("MPI")>
@@ -102,9 +114,44 @@ Public Class DeviceTests
             End Sub, kind, socket, "7E1", "7E9")
     End Sub
 
+    ''' <summary>Routine start 81 asks for no positive answer; MPI sends the request three times, then gives up.</summary>
+    <Theory, InlineData("WIFI"), InlineData("MPI")>
+    Sub GivesNoRespondingWhenALongRequestGetsNoAnswer(ByVal kind As String)
+        Within(10, Sub() Run(kind, Sub(device)
+                                       Assert.Null(device.WriteCAN(1, New Byte() {&H31, &H81, 1, 2, 3, 4, 5}))
+                                       Assert.Equal(Devices.BRP.CanError.No_Responding, device.ErrorCAN)
+                                   End Sub))
+    End Sub
+
     <Fact>
-    Sub WifiOpenFailsWhereNoAdapterListens()
+    Sub OpenFailsWhereNoInterfaceIs()
         Assert.ThrowsAny(Of Net.Sockets.SocketException)(Sub() Startup.Connect({"WIFI", "127.0.0.2", "7E0", "7E8"}))
+        Assert.Throws(Of ApplicationException)(Sub() Startup.Connect({"MPI", "1", "7E0", "7E8"}))
+    End Sub
+End Class
+
+''' <summary>Routine FF00 answers pending at once and ends after 5 s; its own vehicle keeps the late answer from other tests.</summary>
+Public Class SlowRoutineTests
+    Implements IClassFixture(Of Vehicle)
+
+    <Theory, InlineData(4), InlineData(7)>
+    Sub WifiGivesNoRespondingWhenTheAnswerStaysPending(ByVal length As Integer)
+        DeviceTests.Run("WIFI", Sub(device)
+                                    Assert.Null(device.WriteCAN(1, New Byte() {&H31, 1, &HFF, 0, 1, 2, 3}.Take(length).ToArray))
+                                    Assert.Equal(Devices.BRP.CanError.No_Responding, device.ErrorCAN)
+                                End Sub)
+    End Sub
+End Class
+
+Public Class AdapterLossTests
+    <Fact>
+    Sub WifiGivesNoRespondingWhenTheAdapterIsGone()
+        Dim Vehicle As New Vehicle
+        DeviceTests.Within(30, Sub() DeviceTests.Run("WIFI", Sub(device)
+                                                                 Vehicle.Dispose()
+                                                                 Assert.Null(device.WriteCAN(1, New Byte() {&H22, &HF1, &H90}))
+                                                                 Assert.Equal(Devices.BRP.CanError.No_Responding, device.ErrorCAN)
+                                                             End Sub))
     End Sub
 End Class
 
@@ -113,6 +160,6 @@ Public Class DeviceWithoutAddressTests
 
     <Fact>
     Sub MpiInModeTrueWritesAndReadsSeveralFrames()
-        DeviceTests.Run(AddressOf DeviceTests.WriteAndReadVin, "MPI", "0", "7E0", "7E8", "500", "True")
+        DeviceTests.Run(AddressOf DeviceTests.WriteAndReadRecords, "MPI", "0", "7E0", "7E8", "500", "True")
     End Sub
 End Class

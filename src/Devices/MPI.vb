@@ -29,7 +29,7 @@ Friend Class MPI  'IXXAT CAN Devices
     Private mBitRate As Ixxat.Vci3.Bal.Can.CanBitrate = CanBitrate.Cia250KBit
     Private mState As Boolean
     Private mReceiver As UInteger
-    Private mInData As Boolean
+    Private mFrames As New Concurrent.ConcurrentQueue(Of Ixxat.Vci3.Bal.Can.CanMessage)
     Private mMessage As Ixxat.Vci3.Bal.Can.CanMessage
     Private mErrorCAN As CanError
     Private mTester As UInteger
@@ -90,8 +90,8 @@ Friend Class MPI  'IXXAT CAN Devices
             mReader.Threshold = 1
             ' Allocate an AutoResetEvent and assign it to the reader
             mRxEvent = New AutoResetEvent(False)
-            ' With a threshold of 1 the event is signalled for every single frame in the receive
-            ' FIFO, waking ReceiveThreadFunc once per frame.
+            ' With a threshold of 1 the event is signalled when a frame arrives; frames that arrive
+            ' together wake ReceiveThreadFunc once, so it reads until the FIFO is empty.
             mReader.AssignEvent(mRxEvent)
             ' Create a message writer
             mWriter = mCanChn.GetMessageWriter
@@ -141,8 +141,8 @@ Friend Class MPI  'IXXAT CAN Devices
             If mRxEvent.WaitOne(10, False) Then
                 Dim Message As CanMessage
 
-                ' Read the message
-                If mReader.ReadMessage(Message) Then
+                ' Read the messages
+                Do While mReader.ReadMessage(Message)
 
                     ' check the frame type
                     If Message.FrameType = CanMsgFrameType.Data Then
@@ -156,17 +156,15 @@ Friend Class MPI  'IXXAT CAN Devices
                                 For i As Int32 = 0 To 7
                                     Console.Write("{0,2:X} ", Message(i))
                                 Next i
-                                ' mMessage holds only the newest frame, so a second frame arriving
-                                ' before ReadCAN sees the flag overwrites the first. The frame is
-                                ' stored before mInData is raised; keep that order.
-                                mMessage = Message
-                                mInData = True
+                                ' Frames wait in mFrames until InData takes them, so none is
+                                ' lost when several arrive before ReadCAN polls.
+                                mFrames.Enqueue(Message)
                                 Thread.Sleep(10)
                             End If
                         End If
                     End If
 
-                End If
+                Loop
             End If
         Loop Until mMustQuit <> 0
 
@@ -182,9 +180,12 @@ Friend Class MPI  'IXXAT CAN Devices
 
         Result = InitSocket()
         If Result = True Then
+            Throw New ApplicationException("No Init Socket")
         End If
         ' mState must be True for WriteCAN to put frames on the bus.
         mState = True
+        ' Close left mMustQuit set; clear it so the new receive thread keeps running.
+        Interlocked.Exchange(mMustQuit, 0)
         rxThread = New Thread(AddressOf ReceiveThreadFunc)
         rxThread.Start()
     End Sub
@@ -192,7 +193,7 @@ Friend Class MPI  'IXXAT CAN Devices
     Public Overrides Sub Close()
         mState = False
         ' The receive loop checks mMustQuit after each wait, so Join returns within about one 10
-        ' ms wait plus any frame being handled.
+        ' ms wait plus any frames being handled.
         Interlocked.Exchange(mMustQuit, 1)
 
         If Not (IsNothing(rxThread)) Then
@@ -227,6 +228,7 @@ Friend Class MPI  'IXXAT CAN Devices
         DisposeVciObject(mCanChn)
         DisposeVciObject(mCanCtl)
         DisposeVciObject(mDevice)
+        DisposeVciObject(mRxEvent)
     End Sub
 
     ''' <summary>
@@ -347,13 +349,12 @@ Friend Class MPI  'IXXAT CAN Devices
         End Set
     End Property
     ''' <summary>
-    ''' Reading this property clears the flag, so each received frame is reported once. ReadCAN
-    ''' relies on this.
+    ''' Reading this property takes the oldest received frame into mMessage and is False when none
+    ''' waits, so each received frame is reported once. ReadCAN relies on this.
     ''' </summary>
     Public Overrides ReadOnly Property InData() As Boolean
         Get
-            InData = mInData
-            mInData = False
+            InData = mFrames.TryDequeue(mMessage)
         End Get
     End Property
 
@@ -409,7 +410,7 @@ Friend Class MPI  'IXXAT CAN Devices
             OutData.Data(itmp) = CType(data.Length, Byte)
             itmp += 1
             itmp1 = 0               'wskazanie na dane
-            ' Consecutive frames are numbered from 0x21 upward, one per frame.
+            ' Consecutive frames are numbered from 0x21 to 0x2F, then from 0x20 again, one per frame.
             itmp2 = 33              '21h   
             Do Until itmp = 8
                 OutData.Data(itmp) = data(itmp1)
@@ -440,14 +441,13 @@ Friend Class MPI  'IXXAT CAN Devices
                 itmp += 1
                 If itmp1 > data.Length - 1 Then Exit Do
             Loop
-            itmp2 += 1
+            itmp2 = &H20 Or ((itmp2 + 1) And &HF)
             If mState Then Write(OutData)
 
             ' Consecutive frames go out back to back until every request byte is sent; each
             ' carries 6 bytes with Mode False and 7 with Mode True.
             If itmp1 <= data.Length - 1 Then GoTo 2
-5:          Count = 3
-            If ReadCAN() = False Then      'brak odpowiedzi
+5:          If ReadCAN() = False Then      'brak odpowiedzi
                 Count -= 1
                 If Count <> 0 Then GoTo 1
                 Return Nothing

@@ -30,7 +30,8 @@ Friend Class WIFI
 
     ''' <summary>
     ''' Sends one command line ended by CR and returns the reply with CRs and the prompt removed. If
-    ''' the write fails, the connection is opened again once and the command resent.
+    ''' the write fails, the connection is opened again once and the command resent. If 10 s pass
+    ''' with no byte before the prompt, what came so far is returned.
     ''' </summary>
     Private Function Write(ByVal data As String) As String
         Dim sRecivedByte As String = ""
@@ -40,6 +41,7 @@ Friend Class WIFI
         Try
             OBDStream.Write(bArr, 0, bArr.Length)
         Catch ex As Exception
+            OBDsrv.Close()
             OBDsrv = New TcpClient
             'Łączymy się do zdalnego urządzenia
             OBDsrv.Connect(Net.IPAddress.Parse(mSocket), 35000)
@@ -49,7 +51,7 @@ Friend Class WIFI
         OBDStream.Flush()
 1:      Dim i As Int32 = 1000
         ' Each read waits up to 1000 × 10 ms = 10 s for bytes, pumping UI messages; reading
-        ' repeats until a '>' has been received.
+        ' repeats until a '>' has been received or a wait ends with no byte.
         Do Until OBDsrv.Available <> 0 Or i = 0
             System.Threading.Thread.Sleep(10)
             Application.DoEvents()
@@ -59,7 +61,7 @@ Friend Class WIFI
         System.Array.Resize(arrRecivedByte, NumRecivedByte)
         OBDStream.Read(arrRecivedByte, 0, NumRecivedByte)
         sRecivedByte = sRecivedByte & System.Text.Encoding.ASCII.GetString(arrRecivedByte).Replace(Chr(13), "")
-        If sRecivedByte.Contains(">") = False Then GoTo 1
+        If sRecivedByte.Contains(">") = False And NumRecivedByte <> 0 Then GoTo 1
         sRecivedByte = sRecivedByte.Replace(">", "")
         Return sRecivedByte
     End Function
@@ -75,8 +77,9 @@ Friend Class WIFI
         OBDStream = OBDsrv.GetStream()
         Dim Ret As String
         Ret = Write("AT Z")
-        ' The reset reply must contain "1.4" or Open throws, leaving State False.
-        If Not Ret.Contains("1.4") Then Throw New ApplicationException("Error")
+        ' The reset reply must contain "1.4" or Open closes the connection and throws, leaving
+        ' State False.
+        If Not Ret.Contains("1.4") Then Close() : Throw New ApplicationException("Error")
         ' Echo and linefeeds off, so replies hold only the answer.
         Write("AT E0")
         Write("AT L0")
@@ -114,12 +117,12 @@ Friend Class WIFI
     End Sub
 
     ''' <summary>
-    ''' Reopens only when the TCP connection has dropped; otherwise the settings already sent are
-    ''' kept.
+    ''' Closes and reopens only when the TCP connection has dropped; otherwise the settings already
+    ''' sent are kept.
     ''' </summary>
     Public Overrides Sub Restart()
         mState = False
-        If OBDsrv.Connected = False Then Open()
+        If OBDsrv.Connected = False Then Close() : Open()
 
         mState = True
     End Sub
@@ -278,6 +281,7 @@ Friend Class WIFI
             If mMessage.Length < 16 Then
                 Count -= 1
                 If Count = 0 Then
+                    mBusy = False
                     Return Nothing
                 End If
                 GoTo CAN1
@@ -297,7 +301,8 @@ Friend Class WIFI
                 itmp1 += 1
                 If itmp1 > data.Length - 1 Then Exit For
             Next
-            itmp2 += 1
+            ' Consecutive frames are numbered 0x21 to 0x2F, then from 0x20 again.
+            itmp2 = &H20 Or ((itmp2 + 1) And &HF)
             ' The full timeout is restored just before the last frame goes out, so the final
             ' response gets the normal wait.
             If data.Length - itmp1 = 0 And bShortTimeout Then
@@ -457,7 +462,7 @@ Friend Class WIFI
 
     ''' <summary>
     ''' Repeats up to 20 exchanges while the last frame's length byte is 3 and returns the first
-    ''' frame with another length, or Nothing.
+    ''' frame with another length, or an empty text, which WriteCAN takes as no answer.
     ''' </summary>
     Private Function WaitOk() As String
         Dim mMessage2 As String
@@ -475,7 +480,7 @@ Friend Class WIFI
             End If
         Next
 
-        Return Nothing
+        Return ""
     End Function
 #End Region
 End Class

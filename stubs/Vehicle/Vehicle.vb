@@ -155,13 +155,11 @@ Class ControlUnit
                         Request = Nothing
                         Answer(Complete)
                     End If
-                Case 3          ' flow control: the rest of a long answer
+                Case 3          ' flow control: the rest of a long answer, STmin ms apart
                     If Rest Is Nothing OrElse Data.Length < 2 Then Return
                     Dim Number As Integer = 1
                     Do While Rest.Count > 0
-                        ' At least STmin apart, and at least 30 ms: MPI keeps only the newest
-                        ' frame until it polls again, about every 10 ms.
-                        Thread.Sleep(Math.Max(If(Data(1) <= 127, Data(1), 1), 30))
+                        Thread.Sleep(If(Data(1) <= 127, Data(1), 1))
                         Dim Part As New List(Of Byte) From {CByte(&H20 Or (Number And &HF))}
                         Do While Rest.Count > 0 AndAlso Part.Count < 8 - Offset
                             Part.Add(Rest.Dequeue)
@@ -191,13 +189,14 @@ Class ControlUnit
                     Table(Id) = service.Skip(3).ToArray
                     Respond(New Byte() {&H6E, service(1), service(2)})
                 End If
-            Case &H31           ' RoutineControl: pending at once, done a little later
+            Case &H31           ' RoutineControl: pending at once, done 250 ms later (FF00, erase memory: 5 s)
+                If service.Length > 1 AndAlso (service(1) And &H80) <> 0 Then Return     ' answer suppressed
                 Respond(New Byte() {&H7F, &H31, &H78})
                 Dim Tester As Action(Of Byte()) = Reply
                 Dim Sender As Byte = AddressByte
                 Dim Done As New Thread(
                     Sub()
-                        Thread.Sleep(250)
+                        Thread.Sleep(If(service.Length >= 4 AndAlso service(2) = &HFF AndAlso service(3) = 0, 5000, 250))
                         SyncLock Me
                             Reply = Tester
                             AddressByte = Sender
