@@ -11,7 +11,7 @@ Namespace Devices
 ''' </summary>
 Friend Class MPI  'IXXAT CAN Devices
     Inherits BRP
-    Event MsgCAN(ByVal Message As Ixxat.Vci3.Bal.Can.CanMessage)
+    Event MsgCAN(ByVal Message As CanMessage)
     'parametry dla ixxat
     Shared mDevice As IVciDevice = Nothing      'Manager urzadzen
     Shared mCanCtl As ICanControl = Nothing     'Kontroler CAN
@@ -26,15 +26,15 @@ Friend Class MPI  'IXXAT CAN Devices
     Private mSocket As UInteger = 0
     Private mFilter As UInteger = 0
     Private mMask As UInteger = 0
-    Private mBitRate As Ixxat.Vci3.Bal.Can.CanBitrate = CanBitrate.Cia250KBit
+    Private mBitRate As CanBitrate = CanBitrate.Cia250KBit
     Private mState As Boolean
     Private mReceiver As UInteger
-    Private mFrames As New Concurrent.ConcurrentQueue(Of Ixxat.Vci3.Bal.Can.CanMessage)
-    Private mMessage As Ixxat.Vci3.Bal.Can.CanMessage
+    Private mFrames As New Concurrent.ConcurrentQueue(Of CanMessage)
+    Private mMessage As CanMessage
     Private mErrorCAN As CanError
     Private mTester As UInteger
     Private mBusy As Boolean
-    Dim OutData As Ixxat.Vci3.Bal.Can.CanMessage
+    Dim OutData As CanMessage
     Private mDelay As UInteger = 50
     Private mType As UInteger
 
@@ -58,7 +58,7 @@ Friend Class MPI  'IXXAT CAN Devices
             enu.MoveNext()
             ' get the device from the enumerator (if any)
             mDevice = enu.Current
-        Catch generatedExceptionName As Exception
+        Catch ex As Exception
             result = True
         Finally
             ' The manager, list and enumerator are released here; the selected device stays in
@@ -104,11 +104,11 @@ Friend Class MPI  'IXXAT CAN Devices
             ' Initialize the controller
             mCanCtl.InitLine(CanOperatingModes.Standard, mBitRate)
             ' Set acceptance filters
-            mCanCtl.SetAccFilter(CanFilter.Std, CUInt(mFilter), mMask)
+            mCanCtl.SetAccFilter(CanFilter.Std, mFilter, mMask)
             ' Start the CAN controller
             mCanCtl.StartLine()
         Catch ex As Exception
-            result = (True)
+            result = True
         Finally
             ' The bus access layer is disposed once both sockets have been opened from it.
             DisposeVciObject(mBalObj)
@@ -172,14 +172,11 @@ Friend Class MPI  'IXXAT CAN Devices
 
 #Region "Overrides Method"
     Public Overrides Sub Open()
-        Dim Result As Boolean
         'szukaj interface
-        Result = SelectDevice()
         ' SelectDevice returns True on failure.
-        If Result = True Then Throw New ApplicationException("No Find Device")
+        If SelectDevice() Then Throw New ApplicationException("No Find Device")
 
-        Result = InitSocket()
-        If Result = True Then
+        If InitSocket() Then
             Throw New ApplicationException("No Init Socket")
         End If
         ' mState must be True for WriteCAN to put frames on the bus.
@@ -282,9 +279,9 @@ Friend Class MPI  'IXXAT CAN Devices
     Public Overrides Property BitRate() As String
         Get
             Select Case mBitRate
-                Case Ixxat.Vci3.Bal.Can.CanBitrate.Cia250KBit
+                Case CanBitrate.Cia250KBit
                     Return "250"
-                Case Ixxat.Vci3.Bal.Can.CanBitrate.Cia500KBit
+                Case CanBitrate.Cia500KBit
                     Return "500"
                 Case Else : Return "250"
             End Select
@@ -358,7 +355,7 @@ Friend Class MPI  'IXXAT CAN Devices
         End Get
     End Property
 
-    Public Overrides ReadOnly Property ErrorCAN() As BRP.CanError
+    Public Overrides ReadOnly Property ErrorCAN() As CanError
         Get
             Return mErrorCAN
         End Get
@@ -387,10 +384,8 @@ Friend Class MPI  'IXXAT CAN Devices
     Public Overrides Function WriteCAN(ByVal delay As UInt32, ByVal data As Byte()) As Byte()
         Dim itmp, Count As UInt32
         Dim itmp1, itmp2 As Byte
-        Dim sll As String
         mBusy = True
         Count = 3
-        sll = ""
         OutData.Identifier = mTester
         OutData.FrameType = CanMsgFrameType.Data
         OutData.DataLength = 8
@@ -435,7 +430,7 @@ Friend Class MPI  'IXXAT CAN Devices
             End If
             OutData.Data(itmp) = itmp2
             itmp += 1
-3:          Do Until itmp = 8
+            Do Until itmp = 8
                 OutData.Data(itmp) = data(itmp1)
                 itmp1 += 1
                 itmp += 1
@@ -454,12 +449,12 @@ Friend Class MPI  'IXXAT CAN Devices
             Else
 
                 If Not mMode Then
-                    itmp = CByte(2)
-                Else : itmp = CByte(1)
+                    itmp = 2
+                Else : itmp = 1
                 End If
                 ' A positive response echoes the service id plus 0x40; clearing bit 6 with &HBF
                 ' makes it compare equal to the request, e.g. 0x62 And &HBF = 0x22.
-                If (mMessage.Data(itmp) And &HBF) = CType(data(0), Byte) Then ' And &HBF do odebrania najstarszego bitu
+                If (mMessage.Data(itmp) And &HBF) = data(0) Then ' And &HBF do odebrania najstarszego bitu
                     mErrorCAN = CanError.OK
                     ' The multi-frame path returns Nothing on success too; callers read the
                     ' outcome from ErrorCAN.
@@ -487,7 +482,7 @@ Friend Class MPI  'IXXAT CAN Devices
             ' Single-frame PCI is the request length, 1 to 6 here. Example with Mode False and
             ' request 22 F1 90: delay, 03, 22, F1, 90. With Mode True itmp starts at 0 and the
             ' length goes into byte 0.
-            OutData.Data(itmp) = CType(CInt(data.Length), Byte) 'szerokosc ramki
+            OutData.Data(itmp) = CType(data.Length, Byte) 'szerokosc ramki
             itmp += 1
             For i As Byte = 0 To data.Length - 1
                 OutData.Data(i + itmp) = data(i)
@@ -504,12 +499,10 @@ Friend Class MPI  'IXXAT CAN Devices
                 If Not mMode Then itmp += 1
                 ' A PCI of 0x10 marks the first frame of a long response, handed to ReadLongData.
                 If mMessage.Data(itmp) = &H10 Then
-                    Dim tmpb() As Byte
-                    tmpb = ReadLongData()
-                    Return tmpb
+                    Return ReadLongData()
                 End If
 
-                If (mMessage.Data(itmp + 1) And &HBF) = CByte(data(0)) Then
+                If (mMessage.Data(itmp + 1) And &HBF) = data(0) Then
 
                     ' The length must be 1 to 6 with Mode False and 1 to 7 with Mode True so it
                     ' fits in the frame.
@@ -524,7 +517,7 @@ Friend Class MPI  'IXXAT CAN Devices
                     For i As Byte = 0 To mMessage.Data(itmp) - 1
                         data2(i) = mMessage.Data(i + itmp + 1)
                     Next i
-11:                 mBusy = False
+                    mBusy = False
                     Return data2
                 Else
                     If Not mMode Then
@@ -640,7 +633,7 @@ Friend Class MPI  'IXXAT CAN Devices
 
         For i As UInt32 = 0 To mDelay
             If InData = True Then Return True
-            System.Windows.Forms.Application.DoEvents()
+            Application.DoEvents()
             Thread.Sleep(10)
             mBusy = False
         Next
