@@ -390,7 +390,7 @@ Friend Class MPI  'IXXAT CAN Devices
         OutData.FrameType = CanMsgFrameType.Data
         OutData.DataLength = 8
         mErrorCAN = CanError.No_Responding
-1:
+SendFirstFrame:
         If data.Length > 6 Then        'multiframe
             itmp = 0
             If Not mMode Then
@@ -419,11 +419,12 @@ Friend Class MPI  'IXXAT CAN Devices
             ' reply resends from the first frame; three attempts in total.
             If ReadCAN() = False Then      'brak odpowiedzi
                 Count -= 1
-                If Count <> 0 Then GoTo 1
+                If Count <> 0 Then GoTo SendFirstFrame
                 Return Nothing
             End If
             'wysylanie kolejnych ramek
-2:          itmp = 0
+SendNextFrame:
+            itmp = 0
             If Not mMode Then
                 OutData.Data(itmp) = CType(delay, Byte)
                 itmp += 1
@@ -441,10 +442,11 @@ Friend Class MPI  'IXXAT CAN Devices
 
             ' Consecutive frames go out back to back until every request byte is sent; each
             ' carries 6 bytes with Mode False and 7 with Mode True.
-            If itmp1 <= data.Length - 1 Then GoTo 2
-5:          If ReadCAN() = False Then      'brak odpowiedzi
+            If itmp1 <= data.Length - 1 Then GoTo SendNextFrame
+ReadAnswer:
+            If ReadCAN() = False Then      'brak odpowiedzi
                 Count -= 1
-                If Count <> 0 Then GoTo 1
+                If Count <> 0 Then GoTo SendFirstFrame
                 Return Nothing
             Else
 
@@ -458,19 +460,20 @@ Friend Class MPI  'IXXAT CAN Devices
                     mErrorCAN = CanError.OK
                     ' The multi-frame path returns Nothing on success too; callers read the
                     ' outcome from ErrorCAN.
-                    GoTo 6
+                    GoTo Done
                 Else
                     ' Negative response is 7F, service id, code, so the code sits two bytes after
                     ' the service position. Code 0x78 means response pending: the method sleeps 1
                     ' s and waits again without resending.
                     If mMessage.Data(itmp + 2) <> &H78 Then
                         mErrorCAN = mMessage.Data(itmp + 2)
-6:                      mBusy = False
+Done:
+                        mBusy = False
                         Return Nothing
 
                     Else      'BUSY, trzeba czekac
                         Thread.Sleep(1000)
-                        GoTo 5
+                        GoTo ReadAnswer
                     End If
                 End If
             End If
@@ -489,7 +492,8 @@ Friend Class MPI  'IXXAT CAN Devices
             Next
             If mState Then Write(OutData)
 
-7:          If ReadCAN() = False Then      'brak odpowiedzi
+ReadSingleAnswer:
+            If ReadCAN() = False Then      'brak odpowiedzi
                 mErrorCAN = CanError.No_Responding
                 Return Nothing
 
@@ -535,7 +539,7 @@ Friend Class MPI  'IXXAT CAN Devices
                         ' Response pending: waits 3 s and listens again; the request is not sent a
                         ' second time.
                         Thread.Sleep(3000)
-                        GoTo 7
+                        GoTo ReadSingleAnswer
                     End If
                 End If
 
@@ -587,7 +591,8 @@ Friend Class MPI  'IXXAT CAN Devices
         End If
 
         If mState Then Write(OutData)
-3:      If ReadCAN() = False Then      'brak na wiadomosc
+ReadNextFrame:
+        If ReadCAN() = False Then      'brak na wiadomosc
             mErrorCAN = CanError.No_Responding
             Return Nothing
         End If
@@ -619,7 +624,7 @@ Friend Class MPI  'IXXAT CAN Devices
 
         End If
         ' Waits for the next consecutive frame; no further flow control is sent.
-        GoTo 3
+        GoTo ReadNextFrame
     End Function
 
 

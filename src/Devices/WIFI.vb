@@ -49,7 +49,8 @@ Friend Class WIFI
             OBDStream.Write(bArr, 0, bArr.Length)
         End Try
         OBDStream.Flush()
-1:      Dim i As Int32 = 1000
+WaitForBytes:
+        Dim i As Int32 = 1000
         ' Each read waits up to 1000 × 10 ms = 10 s for bytes, pumping UI messages; reading
         ' repeats until a '>' has been received or a wait ends with no byte.
         Do Until OBDsrv.Available <> 0 Or i = 0
@@ -61,7 +62,7 @@ Friend Class WIFI
         System.Array.Resize(arrRecivedByte, NumRecivedByte)
         OBDStream.Read(arrRecivedByte, 0, NumRecivedByte)
         sRecivedByte = sRecivedByte & System.Text.Encoding.ASCII.GetString(arrRecivedByte).Replace(Chr(13), "")
-        If sRecivedByte.Contains(">") = False And NumRecivedByte <> 0 Then GoTo 1
+        If sRecivedByte.Contains(">") = False And NumRecivedByte <> 0 Then GoTo WaitForBytes
         sRecivedByte = sRecivedByte.Replace(">", "")
         Return sRecivedByte
     End Function
@@ -264,8 +265,8 @@ Friend Class WIFI
         mBusy = True
         Count = 3
         mErrorCAN = CanError.No_Responding
-        CAN1:
-11:     If data.Length > 6 Then        'multiframe
+SendFirstFrame:
+        If data.Length > 6 Then        'multiframe
             OutData(0) = delay
             OutData(1) = 16
             OutData(2) = CType(data.Length, Byte)
@@ -284,7 +285,7 @@ Friend Class WIFI
                     mBusy = False
                     Return Nothing
                 End If
-                GoTo CAN1
+                GoTo SendFirstFrame
             End If
             mMessage = ""
             ' While more than 6 bytes remain after the first frame, the adapter timeout is cut to
@@ -294,7 +295,8 @@ Friend Class WIFI
                 Write("AT ST 01")
             End If
              
-12:         OutData(0) = delay
+SendNextFrame:
+            OutData(0) = delay
             OutData(1) = itmp2
             For i As Byte = 2 To 7
                 OutData(i) = data(itmp1)
@@ -311,9 +313,10 @@ Friend Class WIFI
             End If
             mMessage = Write(BitConverter.ToString(OutData).Replace("-", ""))
             If itmp1 <= data.Length - 1 Then
-                GoTo 12
+                GoTo SendNextFrame
             End If
-13:         If mMessage.Length < 16 Then      'brak danych
+CheckAnswer:
+            If mMessage.Length < 16 Then      'brak danych
                 mErrorCAN = CanError.No_Responding
                 mBusy = False
                 Return Nothing
@@ -335,7 +338,7 @@ Friend Class WIFI
                     For i As Byte = 0 To data2(1) - 1
                         data3(i) = data2(i + 2)
                     Next i
-14:                 mBusy = False
+                    mBusy = False
                     Return data3
                 Else
                     ' Negative response code is at byte 4 (address, length, 7F, service, code);
@@ -343,7 +346,7 @@ Friend Class WIFI
                     mErrorCAN = data2(4)
                     If data2(1) = 3 And data2(4) = &H78 Then      'BUSY, trzeba czekac
                         mMessage = Me.WaitOk()
-                        GoTo 13
+                        GoTo CheckAnswer
                     Else
                         mBusy = False
                         Return Nothing
@@ -357,7 +360,8 @@ Friend Class WIFI
             Next
 
             mMessage = Write(mMessage)
-15:         If mMessage.Length < 16 Then      'brak danych
+CheckSingleAnswer:
+            If mMessage.Length < 16 Then      'brak danych
                 mErrorCAN = CanError.No_Responding
                 mBusy = False
                 Return Nothing
@@ -389,7 +393,7 @@ Friend Class WIFI
                     mErrorCAN = data2(4)
                     If data2(1) = 3 And data2(4) = &H78 Then      'BUSY, trzeba czekac
                         mMessage = Me.WaitOk()
-                        GoTo 15
+                        GoTo CheckSingleAnswer
                     Else
                         mBusy = False
                         Return Nothing
@@ -429,7 +433,7 @@ Friend Class WIFI
         
         Thread.Sleep(50)
         mMessage = Write(String.Format("{0:X2}{1:X2}{2:X2}{3:X2}{4:X2}{5:X2}{6:X2}{7:X2}", OutData(0), OutData(1), OutData(2), OutData(3), OutData(4), OutData(5), OutData(6), OutData(7)))
-3:      If mMessage.Length = 0 Then      'brak na wiadomosc
+        If mMessage.Length = 0 Then      'brak na wiadomosc
             mErrorCAN = CanError.No_Responding
             mBusy = False
             Return Nothing
