@@ -44,7 +44,7 @@ Friend Class WIFI
             OBDsrv.Close()
             OBDsrv = New TcpClient
             'Łączymy się do zdalnego urządzenia
-            OBDsrv.Connect(Net.IPAddress.Parse(mSocket), 35000)
+            OBDsrv.Connect(IPAddress.Parse(mSocket), 35000)
             OBDStream = OBDsrv.GetStream()
             OBDStream.Write(bArr, 0, bArr.Length)
         End Try
@@ -54,12 +54,12 @@ WaitForBytes:
         ' Each read waits up to 1000 × 10 ms = 10 s for bytes, pumping UI messages; reading
         ' repeats until a '>' has been received or a wait ends with no byte.
         Do Until OBDsrv.Available <> 0 Or i = 0
-            System.Threading.Thread.Sleep(10)
+            Thread.Sleep(10)
             Application.DoEvents()
             i = i - 1
         Loop
         Dim NumRecivedByte As Int32 = OBDsrv.Available()
-        System.Array.Resize(arrRecivedByte, NumRecivedByte)
+        Array.Resize(arrRecivedByte, NumRecivedByte)
         OBDStream.Read(arrRecivedByte, 0, NumRecivedByte)
         sRecivedByte = sRecivedByte & System.Text.Encoding.ASCII.GetString(arrRecivedByte).Replace(Chr(13), "")
         If sRecivedByte.Contains(">") = False And NumRecivedByte <> 0 Then GoTo WaitForBytes
@@ -74,13 +74,11 @@ WaitForBytes:
         mState = False
         OBDsrv = New TcpClient
         ' Łączymy się do zdalnego urządzenia
-        OBDsrv.Connect(Net.IPAddress.Parse(mSocket), 35000)
+        OBDsrv.Connect(IPAddress.Parse(mSocket), 35000)
         OBDStream = OBDsrv.GetStream()
-        Dim Ret As String
-        Ret = Write("AT Z")
         ' The reset reply must contain "1.4" or Open closes the connection and throws, leaving
         ' State False.
-        If Not Ret.Contains("1.4") Then Close() : Throw New ApplicationException("Error")
+        If Not Write("AT Z").Contains("1.4") Then Close() : Throw New ApplicationException("Error")
         ' Echo and linefeeds off, so replies hold only the answer.
         Write("AT E0")
         Write("AT L0")
@@ -324,7 +322,7 @@ CheckAnswer:
                 data2 = Decode.TextToByte(mMessage)
                 ' Reply layout is address, length, service id. Clearing bit 6 with &HBF matches a
                 ' positive response (service + 0x40) to the request.
-                If (data2(2) And &HBF) = CByte(data(0)) Then
+                If (data2(2) And &HBF) = data(0) Then
                     ' The length must be non-zero and fit in the decoded bytes after address and
                     ' length.
                     If data2(1) = 0 OrElse data2(1) > data2.Length - 2 Then
@@ -371,11 +369,9 @@ CheckSingleAnswer:
                 mMessage = mMessage.Substring(mMessage.Length - 16, 16)
                 data2 = Decode.TextToByte(mMessage)
                 If data2(1) = &H10 Then
-                    Dim tmpb() As Byte
-                    tmpb = ReadLongData(data2)
-                    Return tmpb
+                    Return ReadLongData(data2)
                 End If
-                If (data2(2) And &HBF) = CByte(data(0)) Then
+                If (data2(2) And &HBF) = data(0) Then
                     If data2(1) = 0 OrElse data2(1) > data2.Length - 2 Then
                         mErrorCAN = CanError.No_Responding
                         mBusy = False
