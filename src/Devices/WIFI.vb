@@ -258,7 +258,7 @@ WaitForBytes:
         Dim bShortTimeout As Boolean
         Dim Count As UInt32
         Dim itmp1, itmp2 As Byte
-        Dim mMessage As String = ""
+        Dim sMessage As String = ""
         Dim data2() As Byte
         mBusy = True
         Count = 3
@@ -274,10 +274,10 @@ SendFirstFrame:
                 OutData(i) = data(itmp1)
                 itmp1 += 1
             Next
-            mMessage = Write(BitConverter.ToString(OutData).Replace("-", ""))
+            sMessage = Write(BitConverter.ToString(OutData).Replace("-", ""))
             ' No reply to the first frame: the request is resent from the start, three attempts in
             ' total.
-            If mMessage.Length < 16 Then
+            If sMessage.Length < 16 Then
                 Count -= 1
                 If Count = 0 Then
                     mBusy = False
@@ -285,7 +285,7 @@ SendFirstFrame:
                 End If
                 GoTo SendFirstFrame
             End If
-            mMessage = ""
+            sMessage = ""
             ' While more than 6 bytes remain after the first frame, the adapter timeout is cut to
             ' 01 so each consecutive frame returns quickly.
             If data.Length - itmp1 > 6 Then
@@ -309,17 +309,17 @@ SendNextFrame:
                 bShortTimeout = False
                 Write(String.Format("AT ST {0:X2}", mDelay))
             End If
-            mMessage = Write(BitConverter.ToString(OutData).Replace("-", ""))
+            sMessage = Write(BitConverter.ToString(OutData).Replace("-", ""))
             If itmp1 <= data.Length - 1 Then
                 GoTo SendNextFrame
             End If
 CheckAnswer:
-            If mMessage.Length < 16 Then      'brak danych
+            If sMessage.Length < 16 Then      'brak danych
                 mErrorCAN = CanError.No_Responding
                 mBusy = False
                 Return Nothing
             Else      'jest 
-                data2 = Decode.TextToByte(mMessage)
+                data2 = Decode.TextToByte(sMessage)
                 ' Reply layout is address, length, service id. Clearing bit 6 with &HBF matches a
                 ' positive response (service + 0x40) to the request.
                 If (data2(2) And &HBF) = data(0) Then
@@ -343,7 +343,7 @@ CheckAnswer:
                     ' only length 3 with code 0x78, response pending, leads to WaitOk.
                     mErrorCAN = data2(4)
                     If data2(1) = 3 And data2(4) = &H78 Then      'BUSY, trzeba czekac
-                        mMessage = Me.WaitOk()
+                        sMessage = Me.WaitOk()
                         GoTo CheckAnswer
                     Else
                         mBusy = False
@@ -352,22 +352,22 @@ CheckAnswer:
                 End If
             End If
         Else  'ramka 'single
-            mMessage = String.Format("{0:X2}{1:X2}", delay, data.Length)
+            sMessage = String.Format("{0:X2}{1:X2}", delay, data.Length)
             For i As Byte = 0 To data.Length - 1
-                mMessage = String.Format("{0}{1:X2}", mMessage, data(i))
+                sMessage = String.Format("{0}{1:X2}", sMessage, data(i))
             Next
 
-            mMessage = Write(mMessage)
+            sMessage = Write(sMessage)
 CheckSingleAnswer:
-            If mMessage.Length < 16 Then      'brak danych
+            If sMessage.Length < 16 Then      'brak danych
                 mErrorCAN = CanError.No_Responding
                 mBusy = False
                 Return Nothing
 
             Else      'jest 
                 ' Only the last 16 characters, the last frame of the reply, are decoded.
-                mMessage = mMessage.Substring(mMessage.Length - 16, 16)
-                data2 = Decode.TextToByte(mMessage)
+                sMessage = sMessage.Substring(sMessage.Length - 16, 16)
+                data2 = Decode.TextToByte(sMessage)
                 If data2(1) = &H10 Then
                     Return ReadLongData(data2)
                 End If
@@ -388,7 +388,7 @@ CheckSingleAnswer:
                 Else
                     mErrorCAN = data2(4)
                     If data2(1) = 3 And data2(4) = &H78 Then      'BUSY, trzeba czekac
-                        mMessage = Me.WaitOk()
+                        sMessage = Me.WaitOk()
                         GoTo CheckSingleAnswer
                     Else
                         mBusy = False
@@ -407,7 +407,7 @@ CheckSingleAnswer:
     Private Function ReadLongData(ByVal data As Byte()) As Byte()
         Dim itmp As Int32
         Dim itmpb, itmpw As Byte
-        Dim mMessage As String
+        Dim sMessage As String
 
         If data(2) < 6 Then
             mErrorCAN = CanError.No_Responding
@@ -428,8 +428,8 @@ CheckSingleAnswer:
             OutData(3) = 1
         
         Thread.Sleep(50)
-        mMessage = Write(String.Format("{0:X2}{1:X2}{2:X2}{3:X2}{4:X2}{5:X2}{6:X2}{7:X2}", OutData(0), OutData(1), OutData(2), OutData(3), OutData(4), OutData(5), OutData(6), OutData(7)))
-        If mMessage.Length = 0 Then      'brak na wiadomosc
+        sMessage = Write(String.Format("{0:X2}{1:X2}{2:X2}{3:X2}{4:X2}{5:X2}{6:X2}{7:X2}", OutData(0), OutData(1), OutData(2), OutData(3), OutData(4), OutData(5), OutData(6), OutData(7)))
+        If sMessage.Length = 0 Then      'brak na wiadomosc
             mErrorCAN = CanError.No_Responding
             mBusy = False
             Return Nothing
@@ -437,7 +437,7 @@ CheckSingleAnswer:
 
         Dim data3() As Byte
 
-        data3 = Decode.TextToByte(mMessage)
+        data3 = Decode.TextToByte(sMessage)
         mErrorCAN = CanError.OK
         mBusy = False
         itmp = 2
@@ -465,17 +465,17 @@ CheckSingleAnswer:
     ''' frame with another length, or an empty text, which WriteCAN takes as no answer.
     ''' </summary>
     Private Function WaitOk() As String
-        Dim mMessage2 As String
+        Dim sMessage As String
         For icnt As Int32 = 20 To 1 Step -1
-            mMessage2 = Write("CF00")
-            If mMessage2.Length >= 16 Then
-                mMessage2 = mMessage2.Substring(mMessage2.Length - 16, 16)
+            sMessage = Write("CF00")
+            If sMessage.Length >= 16 Then
+                sMessage = sMessage.Substring(sMessage.Length - 16, 16)
                 ' Characters 2 and 3 hold the length byte; CDbl reads them as a decimal number,
                 ' which matches "03".
-                If CDbl(mMessage2.Substring(2, 2)) = 3 Then
+                If CDbl(sMessage.Substring(2, 2)) = 3 Then
                     If icnt = 0 Then Exit Function
                 Else
-                    Return mMessage2
+                    Return sMessage
                 End If
             End If
         Next
