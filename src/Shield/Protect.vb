@@ -63,7 +63,7 @@ Public Class Protect
         End Get
     End Property
 
-    Private Function GenerateKey(ByVal MyText As String, ByVal MyKey() As Byte) As Byte()
+    Private Function GenerateKey(ByVal Password As String, ByVal Block() As Byte) As Byte()
         '*** SBox 7
         Dim SP7() As UInteger = _
         {2097152, 69206018, 67110914, 0, 2048, 67110914, 2099202, 69208064, _
@@ -145,15 +145,14 @@ Public Class Protect
             32800, 2148564992, 1048576, 2147483680, 1048608, 2147516448, 2147483680, 1048608, _
             1081344, 0, 2147516416, 32800, 2147483648, 2148532256, 2148565024, 1081344}
 
-        Dim KeyArray(31) As Integer
-        KeyArray = GeneratePassKey(MyText, mMode)
+        Dim KeyArray() As Integer = GeneratePassKey(Password, mMode)
 
         Dim ValLeft As UInteger, ValRight As UInteger
         Dim Temp As UInteger, Rotated As UInteger
         '*** One 8-byte block: a shorter text is padded with zeros
-        ReDim Preserve MyKey(7)
-        ValLeft = CUInt(MyKey(0)) << &H18 Or CUInt(MyKey(1)) << 16 Or CUInt(MyKey(2)) << 8 Or MyKey(3)
-        ValRight = CUInt(MyKey(4)) << &H18 Or CUInt(MyKey(5)) << 16 Or CUInt(MyKey(6)) << 8 Or MyKey(7)
+        ReDim Preserve Block(7)
+        ValLeft = CUInt(Block(0)) << &H18 Or CUInt(Block(1)) << 16 Or CUInt(Block(2)) << 8 Or Block(3)
+        ValRight = CUInt(Block(4)) << &H18 Or CUInt(Block(5)) << 16 Or CUInt(Block(6)) << 8 Or Block(7)
         Temp = (ValLeft >> 4 Xor ValRight) And &HF0F0F0FL : ValRight = ValRight Xor Temp : ValLeft = ValLeft Xor (Temp << 4)
         Temp = (ValLeft >> 16 Xor ValRight) And &HFFFFL : ValRight = ValRight Xor Temp : ValLeft = ValLeft Xor (Temp << 16)
         Temp = (ValRight >> 2 Xor ValLeft) And &H33333333L : ValLeft = ValLeft Xor Temp : ValRight = ValRight Xor (Temp << 2)
