@@ -292,7 +292,7 @@ SendFirstFrame:
                 bShortTimeout = True
                 Write("AT ST 01")
             End If
-             
+
 SendNextFrame:
             OutData(0) = delay
             OutData(1) = itmp2
@@ -420,13 +420,13 @@ CheckSingleAnswer:
         data2(0) = data(5)
         data2(1) = data(6)
         data2(2) = data(7)
-            ' Flow control is address 01, continue 0x30, block size 0, separation 1; bytes 4 to 7
-            ' keep their previous contents.
-            OutData(0) = 1
-            OutData(1) = 48
-            OutData(2) = 0
-            OutData(3) = 1
-        
+        ' Flow control is address 01, continue 0x30, block size 0, separation 1; bytes 4 to 7
+        ' keep their previous contents.
+        OutData(0) = 1
+        OutData(1) = 48
+        OutData(2) = 0
+        OutData(3) = 1
+
         Thread.Sleep(50)
         sMessage = Write(String.Format("{0:X2}{1:X2}{2:X2}{3:X2}{4:X2}{5:X2}{6:X2}{7:X2}", OutData(0), OutData(1), OutData(2), OutData(3), OutData(4), OutData(5), OutData(6), OutData(7)))
         If sMessage.Length = 0 Then      'brak na wiadomosc
